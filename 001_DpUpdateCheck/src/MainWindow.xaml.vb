@@ -30,8 +30,8 @@ Public Class MainWindow
 
 #Region "Form control"
     Private Sub BlackClose_MouseEnter(sender As Object, e As MouseEventArgs) Handles BlackClose.MouseEnter
-        Me.BlackClose.Visibility = Windows.Visibility.Collapsed
-        Me.RedClose.Visibility = Windows.Visibility.Visible
+        Me.BlackClose.Visibility = Visibility.Collapsed
+        Me.RedClose.Visibility = Visibility.Visible
     End Sub
 
 
@@ -57,8 +57,8 @@ Public Class MainWindow
 
     Private Sub RedClose_MouseLeave(sender As Object, e As MouseEventArgs) Handles RedClose.MouseLeave
         Try
-            Me.RedClose.Visibility = Windows.Visibility.Collapsed
-            Me.BlackClose.Visibility = Windows.Visibility.Visible
+            Me.RedClose.Visibility = Visibility.Collapsed
+            Me.BlackClose.Visibility = Visibility.Visible
             ' The window closes when the pointer leaves the red image after a press on it, not
             ' on the press itself.
             If m_RedClose Then
@@ -194,7 +194,7 @@ Public Class MainWindow
             Const cHelp As String = "DpUpdateCompare.chm"
             Dim target As String = My.Application.Info.DirectoryPath & "\" & cHelp
             If File.Exists(target) Then
-                Process.Start(target)
+                Process.Start(New ProcessStartInfo(target) With {.UseShellExecute = True})
             End If
 
         Catch ex As Exception
@@ -209,7 +209,7 @@ Public Class MainWindow
             Const cHelp As String = "DpUpdateCheck.chm"
             Dim target As String = My.Application.Info.DirectoryPath & "\" & cHelp
             If File.Exists(target) Then
-                Process.Start(target)
+                Process.Start(New ProcessStartInfo(target) With {.UseShellExecute = True})
             End If
 
         Catch ex As Exception
@@ -380,7 +380,7 @@ Public Class MainWindow
                 m_ProfileCount = m_FoundPids.Count
 
 
-                Threading.Thread.Sleep(2 * 1000)
+                System.Threading.Thread.Sleep(2 * 1000)
                 ' We need to compare
                 RunChecks()
             Else
@@ -493,7 +493,7 @@ Public Class MainWindow
         Try
             txtRemain.Text = "Expected remaining: 00:00:00"
 
-            mnuAbort.Visibility = Windows.Visibility.Hidden
+            mnuAbort.Visibility = Visibility.Hidden
             ' This uses m_WasCancelled rather than e.Cancelled because DoWork never sets
             ' e.Cancel, so e.Cancelled stays False even after an abort.
             If Not m_WasCancelled Then
@@ -544,7 +544,7 @@ Public Class MainWindow
     Private Sub RunChecks()
         Try
 
-            mnuAbort.Visibility = Windows.Visibility.Visible
+            mnuAbort.Visibility = Visibility.Visible
             ' This is reset before each run so that an earlier abort does not route a finished
             ' run into the abort dialog.
             m_WasCancelled = False
@@ -601,7 +601,6 @@ Public Class MainWindow
 
             Dim SaveDlg As New SaveFileDialog With {
                 .InitialDirectory = clsSettings.FlagPath,
-                .FileName = clsSettings.FlagName,
                 .DefaultExt = ".lst",
                 .FileName = "Remaining.lst",
                 .Title = "Save Remaining"

@@ -14,7 +14,7 @@ Public Class winAbout
     ''' </summary>
     Private Sub hlink_RequestNavigate(sender As Object, e As RequestNavigateEventArgs) Handles hlink.RequestNavigate
         Try
-            System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(e.Uri.AbsoluteUri))
+            System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(e.Uri.AbsoluteUri) With {.UseShellExecute = True})
             e.Handled = True
         Catch ex As Exception
             clsError.ShowError(ex)
