@@ -131,6 +131,20 @@ Public Class clsJolie
     End Function
 
     ''' <summary>
+    ''' Asks the host to select the profile. As for Ping, any non-empty reply counts as done.
+    ''' </summary>
+    Public Function SelectProfile(ByVal ProfileId As String) As Boolean
+        Return GetResponse($"?cmd=""select""&pid=""{ProfileId}""") <> String.Empty
+    End Function
+
+    ''' <summary>
+    ''' Asks the host to preview the changes of the selected profile.
+    ''' </summary>
+    Public Function PreviewChanges() As Boolean
+        Return GetResponse("?cmd=""previewchanges""") <> String.Empty
+    End Function
+
+    ''' <summary>
     ''' A timeout or exception becomes a TCPResult with HTTPResult "0" and the reason in
     ''' Description.
     ''' </summary>
