@@ -806,7 +806,6 @@ Class MainWindow
             ' and the window closes afterwards.
             If m_Jolie.Ping Then
                 'OK
-                clsAutoSections.Load()
                 LoadClearSections()
             Else
                 MessageBox.Show("WARNING! HTTPJolie not found!" & vbCrLf &
@@ -892,7 +891,7 @@ Class MainWindow
             ' The help file must be next to the executable. If it is absent, nothing happens.
             Dim HelpFile As String = My.Application.Info.DirectoryPath & "\DpUpdateCompare.chm"
             If System.IO.File.Exists(HelpFile) Then
-                Process.Start(HelpFile)
+                Process.Start(New ProcessStartInfo(HelpFile) With {.UseShellExecute = True})
             End If
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -971,8 +970,8 @@ Class MainWindow
             SetWindowTitle(LatestUsed)      'Path + filename of latest
 
             If IO.File.Exists(LatestUsed) Then
-                ' Autorun makes ShowComparison set each checkbox from clsAutoSections for every
-                ' profile.
+                ' Autorun makes ShowComparison set each checkbox from clsSettings.LockSettings for
+                ' every profile.
                 clsSettings.Autorun = True
                 m_PidArray = IO.File.ReadAllLines(LatestUsed)
                 m_PidIndex = 0
@@ -1151,7 +1150,7 @@ Class MainWindow
             clsError.ShowError(ex)
         End Try
     End Sub
-    Private Sub scroller_PreviewMouseWheel(sender As Object, e As Windows.Input.MouseWheelEventArgs) Handles scroller.PreviewMouseWheel
+    Private Sub scroller_PreviewMouseWheel(sender As Object, e As MouseWheelEventArgs) Handles scroller.PreviewMouseWheel
         Try
             Dim s As ScrollViewer = CType(sender, ScrollViewer)
             ' Delta is usually 120 per wheel notch. One notch up lowers the offset by 120, and
@@ -1204,7 +1203,7 @@ Class MainWindow
                         ' Auto mode overrides the user's checkboxes for each profile. A locked
                         ' section is checked only for Always. An unlocked section is checked for
                         ' Always or IfNotLocked; any other status unchecks it.
-                        Dim AutoStatus As clsLocks.eCompare = clsAutoSections.Status(ItemName)
+                        Dim AutoStatus As clsLocks.eCompare = clsSettings.LockSettings(ItemName)
                         If IsSectionLocked(m_LocalRoot, ItemName) Then
                             If AutoStatus = clsLocks.eCompare.Always Then
                                 grd_Item.cbSection.IsChecked = True
@@ -1270,9 +1269,9 @@ Class MainWindow
                     ' A red border marks a section locked locally, either on its own or through
                     ' Locks/Entire. Every other section gets light gray.
                     If IsSectionLocked(m_LocalRoot, CStr(grd_Item.cbSection.Content)) Then
-                        grd_Item.gbLocal.BorderBrush = Windows.Media.Brushes.Red
+                        grd_Item.gbLocal.BorderBrush = Media.Brushes.Red
                     Else
-                        grd_Item.gbLocal.BorderBrush = Windows.Media.Brushes.LightGray
+                        grd_Item.gbLocal.BorderBrush = Media.Brushes.LightGray
                     End If
                 Next
                 ' Every redraw starts at the top of the list.
