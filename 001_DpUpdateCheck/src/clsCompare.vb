@@ -146,7 +146,7 @@ Public Class clsCompare
                         lockChecked = LocalRoot.Element("Locks").Element(LockDef.LockName).Value
                     End If
 
-                    Dim lockEnabled As Boolean
+                    Dim lockEnabled As Boolean = False
 
                     ' Undefined matches no case and leaves lockEnabled False, so that section is
                     ' skipped.
