@@ -351,9 +351,10 @@ Public Class MainWindow
             Const cOk As String = "200"
             If tcpRes.HTTPResult = cOk Then
                 If tcpRes.RawData.Trim.Length > 0 Then
-                    ' With no arguments, Split breaks on whitespace, so IDs may be separated
-                    ' by spaces or line breaks.
-                    foundPids = tcpRes.RawData.Trim.Split()
+                    ' With no separators, Split breaks on whitespace, so IDs may be separated
+                    ' by spaces or line breaks. Dropping empty entries keeps a CR LF pair from
+                    ' giving a blank ID between two IDs.
+                    foundPids = tcpRes.RawData.Trim.Split(CType(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries)
                 End If
             Else
                 clsError.ShowError(tcpRes.Description)
