@@ -1201,11 +1201,12 @@ Class MainWindow
                     'Select sections to compare
                     If clsSettings.Autorun Then
                         ' Auto mode overrides the user's checkboxes for each profile. A locked
-                        ' section is checked only for Always. An unlocked section is checked for
-                        ' Always or IfNotLocked; any other status unchecks it.
+                        ' section is checked for Always or IfLocked, as DpUpdateCheck compares it.
+                        ' An unlocked section is checked for Always or IfNotLocked; any other
+                        ' status unchecks it.
                         Dim AutoStatus As clsLocks.eCompare = clsSettings.LockSettings(ItemName)
                         If IsSectionLocked(m_LocalRoot, ItemName) Then
-                            If AutoStatus = clsLocks.eCompare.Always Then
+                            If AutoStatus = clsLocks.eCompare.Always Or AutoStatus = clsLocks.eCompare.IfLocked Then
                                 grd_Item.cbSection.IsChecked = True
                             Else
                                 grd_Item.cbSection.IsChecked = False
