@@ -20,7 +20,7 @@ Public Class winAbort
     ''' Each button's Tag names its response.
     ''' </summary>
     Private Sub Choice_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveNone.Click, btnSaveResult.Click, btnSaveRemaining.Click, btnSaveBoth.Click
-        Response = [Enum].Parse(GetType(eResponse), CType(sender, Button).Tag)
+        Response = [Enum].Parse(GetType(eResponse), CStr(CType(sender, Button).Tag))
         Me.Close()
     End Sub
 End Class
