@@ -22,7 +22,7 @@ Public Module Program
     End Sub
 
     ''' <summary>
-    ''' Answers one connection after the other until the listener is stopped.
+    ''' Answers one connection after the other, for as long as the program runs.
     ''' </summary>
     Public Sub Serve(Listener As TcpListener, DataFolder As String)
         Do
