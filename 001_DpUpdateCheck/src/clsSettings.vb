@@ -1,6 +1,7 @@
 ''' <summary>
 ''' DpUpdateCheck's settings, shared with DpUpdateCompare. Load and Save keep them in the registry
-''' under HKCU\Software\Solnovia Ixvaza\DpUpdateCheck; nothing else here touches the registry.
+''' under HKCU\Software\Solnovia Ixvaza\DpUpdateCheck; apart from DpUpdateCompare's
+''' SaveSelected/LoadSelected, nothing else here touches the registry.
 ''' </summary>
 Public Class clsSettings
     Private Const cKey As String = "Software\Solnovia Ixvaza\DpUpdateCheck"

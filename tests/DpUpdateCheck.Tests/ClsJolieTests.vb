@@ -22,9 +22,19 @@ Public Class ClsJolieTests
     End Sub
 
     <Fact>
-    Public Sub SelectAndPreviewChangesAreAnswered()
+    Public Sub SelectAndPreviewChangesSendTheirCommands()
+        ' The stand-in prints each command line that it receives.
         Dim Jolie As New clsJolie
-        Assert.True(Jolie.SelectProfile("100000000002"))
-        Assert.True(Jolie.PreviewChanges())
+        Dim Received As New StringWriter
+        Dim Before As TextWriter = Console.Out
+        Console.SetOut(Received)
+        Try
+            Assert.True(Jolie.SelectProfile("100000000002"))
+            Assert.True(Jolie.PreviewChanges())
+        Finally
+            Console.SetOut(Before)
+        End Try
+        Assert.Equal({"?cmd=""select""&pid=""100000000002""", "?cmd=""previewchanges"""},
+                     Received.ToString().Split(Environment.NewLine, StringSplitOptions.RemoveEmptyEntries))
     End Sub
 End Class
