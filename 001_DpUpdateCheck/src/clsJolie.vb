@@ -145,13 +145,13 @@ Public Class clsJolie
     End Function
 
     ''' <summary>
-    ''' A timeout or exception becomes a TCPResult with HTTPResult "0" and the reason in
-    ''' Description.
+    ''' No reply, a timeout or an exception becomes a TCPResult with HTTPResult "0" and the
+    ''' reason in Description.
     ''' </summary>
     Public Function GetResult(ByVal Command As String) As TCPResult
         Try
             Dim Result As String = GetResponse(Command)
-            If Result <> cErrTimeout Then
+            If Result <> cErrTimeout AndAlso Result <> "" Then
                 Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of TCPResult)(Result)
             Else
                 Dim R As New TCPResult

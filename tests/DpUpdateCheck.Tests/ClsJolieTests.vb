@@ -4,7 +4,7 @@ Public Class ClsJolieTests
     End Sub
 
     <Fact>
-    Public Sub PingIsTrueWithThePlugInAndFalseWithNothingListening()
+    Public Sub WithNothingListeningPingIsFalseAndAResultHasHTTPResult0()
         Assert.True(New clsJolie().Ping)
 
         Dim Unused As New TcpListener(IPAddress.Loopback, 0)
@@ -12,6 +12,7 @@ Public Class ClsJolieTests
         clsSettings.PortNum = CType(Unused.LocalEndpoint, IPEndPoint).Port
         Unused.Stop()
         Assert.False(New clsJolie().Ping)
+        Assert.Equal("0", New clsJolie().GetResult("?cmd=""pidlist""&col=""Owned""").HTTPResult)
     End Sub
 
     <Fact>
