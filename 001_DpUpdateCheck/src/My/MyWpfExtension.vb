@@ -96,7 +96,13 @@ Namespace My
 
                 s_WindowBeingCreated.Add(GetType(T), Nothing)
 
-                Return Activator.CreateInstance(Of T)()
+                ' The type is removed again once its constructor has run, so a cleared window can
+                ' be created anew.
+                Try
+                    Return Activator.CreateInstance(Of T)()
+                Finally
+                    s_WindowBeingCreated.Remove(GetType(T))
+                End Try
             End Function
 
             <Global.System.Diagnostics.DebuggerHidden()> _
