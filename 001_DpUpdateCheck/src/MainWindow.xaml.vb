@@ -50,6 +50,19 @@ Public Class MainWindow
     End Sub
 
 
+    ''' <summary>
+    ''' True, after a message, while IDs are fetched or checked, so that no new list replaces
+    ''' them under the running job.
+    ''' </summary>
+    Private Function IsJobRunning() As Boolean
+        If m_Bgw1.IsBusy OrElse m_Bgw2.IsBusy Then
+            MessageBox.Show($"The background job is running!{vbCrLf}You need to abort it or let it run to completion!", "DpUpdateCheck", MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Return True
+        End If
+        Return False
+    End Function
+
+
     Private Sub RedClose_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles RedClose.MouseDown
         m_RedClose = True
     End Sub
@@ -239,6 +252,7 @@ Public Class MainWindow
 
     Private Sub mnuOpenFlags_Click(sender As Object, e As RoutedEventArgs) Handles mnuOpenFlags.Click
         Try
+            If IsJobRunning() Then Exit Sub
             ' Get FlagSet path
             Const cBaseKey As String = "Software\Invelos Software\DVD Profiler"
             Const cKey As String = "PathFlagSets"
@@ -278,6 +292,7 @@ Public Class MainWindow
 
     Private Sub mnuOpen_Click(sender As Object, e As RoutedEventArgs) Handles mnuOpen.Click
         Try
+            If IsJobRunning() Then Exit Sub
             ' The start time is taken before the collection dialog, so elapsed time includes
             ' choosing the collection and fetching the ID list.
             m_StartTime = Now()
