@@ -453,6 +453,8 @@ Public Class MainWindow
             Next
 
         Catch ex As Exception
+            ' An error stops the loop, so the run ends as aborted and not as complete.
+            m_WasCancelled = True
             clsError.ShowError(ex)
         End Try
 
