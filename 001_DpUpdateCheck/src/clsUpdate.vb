@@ -68,24 +68,26 @@ Public Class clsUpdate
         Dim MadeDict = False
         Try
             dict = New Dictionary(Of String, String)
-            Dim wc As New WebClient
-            Dim Stream As IO.Stream
-            Try
-                wc.Headers.Add("User-Agent: Other")
-                Stream = wc.OpenRead(VersionFile)
-            Catch ex As Exception
-                ' An unreachable list means no update and no dialog.
-                Return False
-            End Try
+            Using wc As New WebClient
+                Dim Stream As IO.Stream
+                Try
+                    wc.Headers.Add("User-Agent: Other")
+                    Stream = wc.OpenRead(VersionFile)
+                Catch ex As Exception
+                    ' An unreachable list means no update and no dialog.
+                    Return False
+                End Try
 
-            Dim Reader = New IO.StreamReader(Stream)
-            Do While Reader.Peek >= 0
-                Dim RowArr = Reader.ReadLine().Split()
-                If RowArr.Count = 2 Then
-                    dict.Add(RowArr(0), RowArr(1))
-                    MadeDict = True
-                End If
-            Loop
+                Using Reader = New IO.StreamReader(Stream)
+                    Do While Reader.Peek >= 0
+                        Dim RowArr = Reader.ReadLine().Split()
+                        If RowArr.Count = 2 Then
+                            dict.Add(RowArr(0), RowArr(1))
+                            MadeDict = True
+                        End If
+                    Loop
+                End Using
+            End Using
 
         Catch ex As Exception
             clsError.ShowError(ex)
