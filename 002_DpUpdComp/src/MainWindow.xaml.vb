@@ -912,12 +912,15 @@ Class MainWindow
                 m_PidArray = IO.File.ReadAllLines(dlg.FileName)
                 SetWindowTitle(dlg.FileName)    'Filename
                 m_PidIndex = 0
-                ' An empty file gives -1, and the buttons are left as they were.
+                ' An empty file gives -1, and Next and Select are turned off.
                 m_MaxIndex = m_PidArray.Count - 1
                 If m_PidArray.Length > 0 Then
                     btnNext.IsEnabled = True
                     btnSelect.IsEnabled = True
                     ProcessPid(m_PidArray(0))
+                Else
+                    btnNext.IsEnabled = False
+                    btnSelect.IsEnabled = False
                 End If
             End If
             dlg = Nothing
@@ -980,6 +983,9 @@ Class MainWindow
                     btnNext.IsEnabled = True
                     btnSelect.IsEnabled = True
                     ProcessPid(m_PidArray(0))
+                Else
+                    btnNext.IsEnabled = False
+                    btnSelect.IsEnabled = False
                 End If
 
                 ' Raises cbChangedOnly_Checked, which stores ChangedOnly and schedules a redraw
