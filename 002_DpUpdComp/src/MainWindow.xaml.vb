@@ -1058,7 +1058,9 @@ Class MainWindow
                 grdMain.Children.Add(New_ucCompareSection)
                 Grid.SetRow(New_ucCompareSection, grdMain.RowDefinitions.Count - 1)
             Next
-            clsSettings.ChangedOnly = False
+            ' Unchecking runs cbChangedOnly_Checked, which clears ChangedOnly, so the box and the
+            ' setting stay alike and checking the box later raises Checked again.
+            cbChangedOnly.IsChecked = False
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
