@@ -968,6 +968,7 @@ Class MainWindow
             ' and takes the "file not found" path.
             Dim RegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Solnovia Ixvaza\DpUpdateCheck")
             Dim LatestUsed As String = CStr(RegKey.GetValue("LastSaved", String.Empty))
+            RegKey.Close()
             ' The title shows the file name without its extension, e.g. "DpUpdateCompare - Weekly"
             ' for a path ending in Weekly.lst.
             SetWindowTitle(LatestUsed)      'Path + filename of latest
