@@ -1072,8 +1072,8 @@ Class MainWindow
     End Sub
     ''' <summary>
     ''' Runs on the worker thread and only writes m_LocalRoot, m_OnlineRoot and m_NotOnline. The UI
-    ''' reads them in RunWorkerCompleted, after this has finished. On a non-200 answer the matching
-    ''' root field is not assigned here.
+    ''' reads them in RunWorkerCompleted, after this has finished. ProcessPid clears both roots, so
+    ''' on a non-200 answer the matching root stays Nothing.
     ''' </summary>
     Private Sub m_Bgw_DoWork(sender As Object, e As DoWorkEventArgs) Handles m_Bgw.DoWork
         Try
@@ -1152,6 +1152,9 @@ Class MainWindow
             scroller.Visibility = Visibility.Hidden
             txtResizing.Text = "Loading ..."
             txtProfile.Text = String.Empty
+            ' No earlier profile's root may stand in for one that this fetch fails to get.
+            m_LocalRoot = Nothing
+            m_OnlineRoot = Nothing
             ' ProcessPid only starts the fetch. Drawing happens in RunWorkerCompleted on the UI
             ' thread.
             m_Bgw.RunWorkerAsync(pid)
@@ -1180,6 +1183,11 @@ Class MainWindow
     End Sub
     Private Sub ShowComparison(NotOnline As Boolean)
         Try
+            ' A root that could not be fetched leaves nothing to show.
+            If m_LocalRoot Is Nothing OrElse (m_OnlineRoot Is Nothing AndAlso Not NotOnline) Then
+                grdMain.Visibility = Visibility.Hidden
+                Exit Sub
+            End If
             Dim l_Title As String = m_LocalRoot.SelectSingleNode("Title").InnerText
             Dim l_CollNo As String = m_LocalRoot.SelectSingleNode("CollectionNumber").InnerText
             Dim l_Boxset As String = String.Empty
