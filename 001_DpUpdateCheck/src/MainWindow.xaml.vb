@@ -14,8 +14,8 @@ Imports GsyDialogs
 Public Class MainWindow
     Private Const cAbortedFile As String = "AbortedFile"
     Private m_AppDataFolder As String
-    Private WithEvents m_Bgw1 As New BackgroundWorker()
-    Private WithEvents m_Bgw2 As New BackgroundWorker()
+    Private WithEvents m_BgwPidList As New BackgroundWorker()
+    Private WithEvents m_BgwCheck As New BackgroundWorker()
     Private m_ExportFile As String
     Private m_FoundPids() As String
     Private m_Jolie As New clsJolie
@@ -38,7 +38,7 @@ Public Class MainWindow
     Private Sub CheckClose()
         Try
             ' Check that Abort is not running...
-            If m_Bgw2.IsBusy Then
+            If m_BgwCheck.IsBusy Then
                 ' Not possible to exit while thread is busy. Need to abort first
                 MessageBox.Show($"The background job is running!{vbCrLf}You need to abort it or let it run to completion!", "DpUpdateCheck", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Else
@@ -55,7 +55,7 @@ Public Class MainWindow
     ''' them under the running job.
     ''' </summary>
     Private Function IsJobRunning() As Boolean
-        If m_Bgw1.IsBusy OrElse m_Bgw2.IsBusy Then
+        If m_BgwPidList.IsBusy OrElse m_BgwCheck.IsBusy Then
             MessageBox.Show($"The background job is running!{vbCrLf}You need to abort it or let it run to completion!", "DpUpdateCheck", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return True
         End If
@@ -156,7 +156,7 @@ Public Class MainWindow
             ' The flag is set before CancelAsync so RunWorkerCompleted sees it. The loop stops
             ' only at its next check, after the current profile's requests finish.
             m_WasCancelled = True
-            m_Bgw2.CancelAsync()
+            m_BgwCheck.CancelAsync()
 
         Catch ex As Exception
             clsError.ShowError(ex)
@@ -308,7 +308,7 @@ Public Class MainWindow
                 Dim cmd As String = $"?cmd=""pidlist""&col=""{m_SelectedCollection}"""
 
                 pbar.IsIndeterminate = True
-                m_Bgw1.RunWorkerAsync(cmd)
+                m_BgwPidList.RunWorkerAsync(cmd)
             End If
 
         Catch ex As Exception
@@ -357,8 +357,8 @@ Public Class MainWindow
 
 #End Region
 
-#Region "BGW1 Collection contents"
-    Private Sub m_Bgw1_DoWork(sender As Object, e As DoWorkEventArgs) Handles m_Bgw1.DoWork
+#Region "Collection contents"
+    Private Sub m_BgwPidList_DoWork(sender As Object, e As DoWorkEventArgs) Handles m_BgwPidList.DoWork
         Try
             Dim foundPids() As String = Nothing
             Dim cmd As String = CStr(e.Argument)
@@ -383,7 +383,7 @@ Public Class MainWindow
     End Sub
 
 
-    Private Sub m_Bgw1_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles m_Bgw1.RunWorkerCompleted
+    Private Sub m_BgwPidList_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles m_BgwPidList.RunWorkerCompleted
         Try
             ' This runs on the UI thread, so the progress bar and the checks can be set up
             ' here.
@@ -409,8 +409,8 @@ Public Class MainWindow
 
 #End Region
 
-#Region "BGW2 Check section differences"
-    Private Sub m_Bgw2_DoWork(sender As Object, e As DoWorkEventArgs) Handles m_Bgw2.DoWork
+#Region "Check section differences"
+    Private Sub m_BgwCheck_DoWork(sender As Object, e As DoWorkEventArgs) Handles m_BgwCheck.DoWork
         Try
             Dim cmp As New clsCompare()
 
@@ -419,12 +419,12 @@ Public Class MainWindow
             m_SbPids.Clear()
             m_NumFound = 0
             For pc As Integer = 0 To m_FoundPids.Count - 1
-                If m_Bgw2.CancellationPending Then
+                If m_BgwCheck.CancellationPending Then
                     Exit For
                 Else
                     ' The progress value is a 1-based count of the profile being worked on,
                     ' not a percentage. ProgressChanged divides it by m_ProfileCount.
-                    m_Bgw2.ReportProgress(pc + 1)
+                    m_BgwCheck.ReportProgress(pc + 1)
                     Dim foundPid As String = m_FoundPids(pc)
                     m_LastPid = foundPid
                     Dim cmd2Jolie As String = $"?cmd=""xml""&pid=""{foundPid}""&ol=""false""&pers=""true""&sync=""now"""
@@ -460,14 +460,14 @@ Public Class MainWindow
 
         ' This sits outside the Try, so it runs after a full pass, an abort or an exception.
         ' The last report always shows m_ProfileCount.
-        m_Bgw2.ReportProgress(m_ProfileCount)
+        m_BgwCheck.ReportProgress(m_ProfileCount)
     End Sub
 
 
     Dim m_LastNum As Integer
 
 
-    Private Sub m_Bgw2_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles m_Bgw2.ProgressChanged
+    Private Sub m_BgwCheck_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles m_BgwCheck.ProgressChanged
         Try
             Dim current As Integer = e.ProgressPercentage
             If Me.WindowState = WindowState.Minimized Then
@@ -507,7 +507,7 @@ Public Class MainWindow
     End Sub
 
 
-    Private Sub m_Bgw2_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles m_Bgw2.RunWorkerCompleted
+    Private Sub m_BgwCheck_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles m_BgwCheck.RunWorkerCompleted
         Try
             txtRemain.Text = "Expected remaining: 00:00:00"
 
@@ -569,9 +569,9 @@ Public Class MainWindow
             TaskbarItemInfo.ProgressState = Shell.TaskbarItemProgressState.Normal
             ' Both flags must be set before RunWorkerAsync. Without them, ReportProgress and
             ' CancelAsync throw InvalidOperationException.
-            m_Bgw2.WorkerReportsProgress = True
-            m_Bgw2.WorkerSupportsCancellation = True
-            m_Bgw2.RunWorkerAsync()
+            m_BgwCheck.WorkerReportsProgress = True
+            m_BgwCheck.WorkerSupportsCancellation = True
+            m_BgwCheck.RunWorkerAsync()
 
         Catch ex As Exception
             clsError.ShowError(ex)
