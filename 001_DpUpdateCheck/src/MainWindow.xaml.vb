@@ -427,22 +427,22 @@ Public Class MainWindow
                     m_BgwCheck.ReportProgress(pc + 1)
                     Dim foundPid As String = m_FoundPids(pc)
                     m_LastPid = foundPid
-                    Dim cmd2Jolie As String = $"?cmd=""xml""&pid=""{foundPid}""&ol=""false""&pers=""true""&sync=""now"""
+                    Dim cmdLocalJolie As String = $"?cmd=""xml""&pid=""{foundPid}""&ol=""false""&pers=""true""&sync=""now"""
                     Dim cmdOnlineJolie As String = $"?cmd=""xml""&pid=""{foundPid}""&ol=""true""&pers=""true""&sync=""now"""
-                    Dim tcpRes As TCPResult = m_Jolie.GetResult(cmd2Jolie)
+                    Dim tcpRes As TCPResult = m_Jolie.GetResult(cmdLocalJolie)
                     If tcpRes.HTTPResult = "200" Then
-                        Dim xe1 As XElement = XDocument.Parse(tcpRes.RawData).Element("DVD")
+                        Dim xeLocal As XElement = XDocument.Parse(tcpRes.RawData).Element("DVD")
 
                         ' ManualID profiles are never fetched online and never flagged. The
                         ' local request must succeed first, and a non-200 reply at either step
                         ' leaves the profile out of the result.
-                        If xe1.Element("ID_Type").Value <> "ManualID" Then
+                        If xeLocal.Element("ID_Type").Value <> "ManualID" Then
                             tcpRes = m_Jolie.GetResult(cmdOnlineJolie)
                             If tcpRes.HTTPResult = "200" Then
-                                Dim xe2 As XElement = XDocument.Parse(tcpRes.RawData).Element("DVD")
+                                Dim xeOnline As XElement = XDocument.Parse(tcpRes.RawData).Element("DVD")
                                 ' True from CompareSections means the local and online
                                 ' sections differ, so the ID goes into the flag list.
-                                If cmp.CompareSections(xe1, xe2) Then
+                                If cmp.CompareSections(xeLocal, xeOnline) Then
                                     m_SbPids.AppendLine(foundPid)
                                     m_NumFound += 1
                                 End If
@@ -479,7 +479,7 @@ Public Class MainWindow
                 pbar.Value = current
             End If
             'TaskBar: Keep the user informed
-            TaskbarItemInfo.ProgressValue = CDbl(current / m_ProfileCount)
+            TaskbarItemInfo.ProgressValue = current / m_ProfileCount
             ' m_LastNum holds the count from the previous report, so pink shows only on the
             ' report right after a new difference is found.
             If m_NumFound > m_LastNum Then

@@ -21,9 +21,9 @@ Public Class CheckJobTests
             Dim OnlineRes As TCPResult = Jolie.GetResult($"?cmd=""xml""&pid=""{Pid}""&ol=""true""&pers=""true""&sync=""now""")
             Assert.Equal("200", LocalRes.HTTPResult)
             If OnlineRes.HTTPResult = "200" Then
-                Dim xe1 As XElement = XDocument.Parse(LocalRes.RawData).Element("DVD")
-                Dim xe2 As XElement = XDocument.Parse(OnlineRes.RawData).Element("DVD")
-                If New clsCompare().CompareSections(xe1, xe2) Then Flagged.Add(Pid)
+                Dim xeLocal As XElement = XDocument.Parse(LocalRes.RawData).Element("DVD")
+                Dim xeOnline As XElement = XDocument.Parse(OnlineRes.RawData).Element("DVD")
+                If New clsCompare().CompareSections(xeLocal, xeOnline) Then Flagged.Add(Pid)
             End If
         Next
         Assert.Equal({"100000000002"}, Flagged)
