@@ -16,8 +16,8 @@ Public Class clsCompare
         Dim Matching As Boolean = True
         Try
 
-            Dim sOnline As New List(Of XElement)
-            Dim sLocal As New List(Of XElement)
+            Dim onlineEntries As New List(Of XElement)
+            Dim localEntries As New List(Of XElement)
 
             For Each onlineC As XElement In OnlineNode.Elements
 
@@ -47,7 +47,7 @@ Public Class clsCompare
                 End If
 
                 ' Dividers are added unchanged so that positions in both lists stay aligned.
-                sOnline.Add(onlineC)
+                onlineEntries.Add(onlineC)
 
             Next
 
@@ -73,34 +73,34 @@ Public Class clsCompare
 
                 End If
 
-                sLocal.Add(localC)
+                localEntries.Add(localC)
             Next
 
             ' A different number of entries counts as a change without comparing any further.
-            If sOnline.Count = sLocal.Count Then
+            If onlineEntries.Count = localEntries.Count Then
 
-                For i = 0 To sOnline.Count - 1
+                For i = 0 To onlineEntries.Count - 1
 
-                    Dim lO As XElement = sLocal(i)
-                    Dim oO As XElement = sOnline(i)
+                    Dim localEntry As XElement = localEntries(i)
+                    Dim onlineEntry As XElement = onlineEntries(i)
 
-                    If lO.Name.LocalName <> "Divider" AndAlso oO.Name.LocalName <> "Divider" Then
+                    If localEntry.Name.LocalName <> "Divider" AndAlso onlineEntry.Name.LocalName <> "Divider" Then
 
-                        Dim lDate = lO.Attribute("BirthYear").Value
-                        Dim oDate = oO.Attribute("BirthYear").Value
+                        Dim localYear = localEntry.Attribute("BirthYear").Value
+                        Dim onlineYear = onlineEntry.Attribute("BirthYear").Value
 
                         ' With IgnoreBy set, a local birth year that the online side leaves at "0"
                         ' is cleared and does not count as a change. An online year against a
                         ' local "0" still differs.
-                        If clsSettings.IgnoreBy AndAlso lDate <> "0" AndAlso oDate = "0" Then
-                            lO.Attribute("BirthYear").Value = "0"
+                        If clsSettings.IgnoreBy AndAlso localYear <> "0" AndAlso onlineYear = "0" Then
+                            localEntry.Attribute("BirthYear").Value = "0"
                         End If
 
                     End If
 
                     ' Compares the whole remaining XML text, including attributes that were not
                     ' normalised above.
-                    If lO.ToString.Trim <> oO.ToString.Trim Then
+                    If localEntry.ToString.Trim <> onlineEntry.ToString.Trim Then
                         Matching = False
                     End If
 
@@ -174,8 +174,8 @@ Public Class clsCompare
                                 FixDiscInfoInFormat(LocalNode, OnlineNode)
                             End If
 
-                            Dim L As String = GetValue(LocalNode)
-                            Dim O As String = GetValue(OnlineNode)
+                            Dim LocalValue As String = GetValue(LocalNode)
+                            Dim OnlineValue As String = GetValue(OnlineNode)
 
                             ' Cast and Crew use name-normalised comparison. Every other section
                             ' compares whitespace-stripped XML, where a section missing on both
@@ -188,7 +188,7 @@ Public Class clsCompare
                                     End If
 
                                 Case Else
-                                    If L <> O Then
+                                    If LocalValue <> OnlineValue Then
                                         FoundChanges = True
                                     End If
 
