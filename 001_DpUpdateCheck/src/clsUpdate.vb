@@ -41,10 +41,10 @@ Public Class clsUpdate
     End Function
 
     Public Shared Function CheckUpdate(assembly As Reflection.Assembly) As String
-        Dim Arr = assembly.FullName.Split(","c)
-        Dim ProgName = Arr(0)
-        Dim Arr4 = Arr(1).Split("="c)(1).Split("."c)
-        Dim Version = String.Join(".", {Arr4(0), Arr4(1), Arr4(2)})
+        Dim FullNameParts = assembly.FullName.Split(","c)
+        Dim ProgName = FullNameParts(0)
+        Dim VersionParts = FullNameParts(1).Split("="c)(1).Split("."c)
+        Dim Version = String.Join(".", {VersionParts(0), VersionParts(1), VersionParts(2)})
         Return CheckUpdate(ProgName, Version)
     End Function
 
