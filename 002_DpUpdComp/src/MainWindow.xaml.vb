@@ -309,7 +309,7 @@ Class MainWindow
 
         Return s.ToString.Trim
     End Function
-    Private Function FormatSingleDiscInfo(Disc As XmlNode, Side As String)
+    Private Function FormatSingleDiscInfo(Disc As XmlNode, Side As String) As String
         Dim DiscInfo As String = String.Empty
 
         Try
@@ -333,7 +333,6 @@ Class MainWindow
             Dim sb As New Text.StringBuilder
 
             Dim LocalDiscs As XmlNode = m_LocalRoot.SelectSingleNode("Discs")
-            Dim LDisc As XmlNodeList = LocalDiscs.SelectNodes("Disc")
             For Each Disc As XmlNode In LocalDiscs
                 sb.AppendLine(FormatDiscInfo(Disc))
             Next
@@ -341,7 +340,6 @@ Class MainWindow
             sb.Clear()
 
             Dim OnlineDiscs As XmlNode = m_OnlineRoot.SelectSingleNode("Discs")
-            Dim ODisc As XmlNodeList = OnlineDiscs.SelectNodes("Disc")
             For Each Disc As XmlNode In OnlineDiscs
                 sb.AppendLine(FormatDiscInfo(Disc))
             Next
@@ -673,26 +671,26 @@ Class MainWindow
             'Video format, e.g. Anamorphic Widescreen Color, 2.40:1
             'Format.Format16X9.InnerText = "true" means Anamorphic.
             If Format.SelectSingleNode("Format16X9").InnerText = "true" Then ss.Append("Anamorphic ")
-            Dim l1 As New List(Of String)
-            If Format.SelectSingleNode("FormatLetterBox").InnerText = "true" Then l1.Add("Widescreen")
-            If Format.SelectSingleNode("FormatFullFrame").InnerText = "true" Then l1.Add("Full frame")
-            If Format.SelectSingleNode("FormatPanAndScan").InnerText = "true" Then l1.Add("Pan & Scan")
-            ss.Append(String.Join(", ", l1.ToArray) & " ")
+            Dim ScreenList As New List(Of String)
+            If Format.SelectSingleNode("FormatLetterBox").InnerText = "true" Then ScreenList.Add("Widescreen")
+            If Format.SelectSingleNode("FormatFullFrame").InnerText = "true" Then ScreenList.Add("Full frame")
+            If Format.SelectSingleNode("FormatPanAndScan").InnerText = "true" Then ScreenList.Add("Pan & Scan")
+            ss.Append(String.Join(", ", ScreenList.ToArray) & " ")
             Dim Ratio As String = Format.SelectSingleNode("FormatAspectRatio").InnerText
             If Ratio <> String.Empty Then ss.Append(Ratio & " ")
 
-            Dim l2 As New List(Of String)
-            If ColorFormat.SelectSingleNode("ClrColor").InnerText = "true" Then l2.Add("Color")
-            If ColorFormat.SelectSingleNode("ClrBlackAndWhite").InnerText = "true" Then l2.Add("Black & White")
-            If ColorFormat.SelectSingleNode("ClrColorized").InnerText = "true" Then l2.Add("Colorized")
-            If ColorFormat.SelectSingleNode("ClrMixed").InnerText = "true" Then l2.Add("Mixed")
-            ss.Append(String.Join(", ", l2.ToArray) & " ")
+            Dim ColorList As New List(Of String)
+            If ColorFormat.SelectSingleNode("ClrColor").InnerText = "true" Then ColorList.Add("Color")
+            If ColorFormat.SelectSingleNode("ClrBlackAndWhite").InnerText = "true" Then ColorList.Add("Black & White")
+            If ColorFormat.SelectSingleNode("ClrColorized").InnerText = "true" Then ColorList.Add("Colorized")
+            If ColorFormat.SelectSingleNode("ClrMixed").InnerText = "true" Then ColorList.Add("Mixed")
+            ss.Append(String.Join(", ", ColorList.ToArray) & " ")
 
-            Dim l3 As New List(Of String)
-            If Dimensions.SelectSingleNode("Dim2D").InnerText = "true" Then l3.Add("2D ")
-            If Dimensions.SelectSingleNode("Dim3DAnaglyph").InnerText = "true" Then l3.Add("Anaglyph 3D")
-            If Dimensions.SelectSingleNode("Dim3DBluRay").InnerText = "true" Then l3.Add("Blu-ray 3D")
-            ss.Append(String.Join(", ", l3.ToArray))
+            Dim DimensionList As New List(Of String)
+            If Dimensions.SelectSingleNode("Dim2D").InnerText = "true" Then DimensionList.Add("2D ")
+            If Dimensions.SelectSingleNode("Dim3DAnaglyph").InnerText = "true" Then DimensionList.Add("Anaglyph 3D")
+            If Dimensions.SelectSingleNode("Dim3DBluRay").InnerText = "true" Then DimensionList.Add("Blu-ray 3D")
+            ss.Append(String.Join(", ", DimensionList.ToArray))
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -721,8 +719,8 @@ Class MainWindow
     End Sub
     Private Sub LoadFeatures(uccs As ucCompareSection)
         Try
-            Dim ls As New Text.StringBuilder
-            Dim lo As New Text.StringBuilder
+            Dim LocalFeatures As New Text.StringBuilder
+            Dim OnlineFeatures As New Text.StringBuilder
 
             'Standard items
             Dim FeatureCount As Integer = clsFeatures.FeatureName.Count
@@ -737,29 +735,29 @@ Class MainWindow
                 Dim vLocal As Boolean = m_LocalRoot.SelectSingleNode(String.Format("Features/{0}", sName)).InnerText
                 Dim vOnline As Boolean = m_OnlineRoot.SelectSingleNode(String.Format("Features/{0}", sName)).InnerText
 
-                If vLocal = True Then ls.AppendLine(sDesc)
-                If vOnline = True Then lo.AppendLine(sDesc)
+                If vLocal = True Then LocalFeatures.AppendLine(sDesc)
+                If vOnline = True Then OnlineFeatures.AppendLine(sDesc)
             Next
 
             'The Other item
-            Dim ls_Other As XmlNode = m_LocalRoot.SelectSingleNode("Features/OtherFeatures")
-            Dim lo_Other As XmlNode = m_OnlineRoot.SelectSingleNode("Features/OtherFeatures")
-            If ls_Other IsNot Nothing Then
+            Dim LocalOther As XmlNode = m_LocalRoot.SelectSingleNode("Features/OtherFeatures")
+            Dim OnlineOther As XmlNode = m_OnlineRoot.SelectSingleNode("Features/OtherFeatures")
+            If LocalOther IsNot Nothing Then
                 ' "Other" is appended last without a line break, and a blank or missing
                 ' OtherFeatures adds nothing.
-                If ls_Other.InnerText.Trim.Length > 0 Then
-                    ls.Append(String.Format("Other: {0}", ls_Other.InnerText))
+                If LocalOther.InnerText.Trim.Length > 0 Then
+                    LocalFeatures.Append(String.Format("Other: {0}", LocalOther.InnerText))
                 End If
             End If
 
-            If lo_Other IsNot Nothing Then
-                If lo_Other.InnerText.Trim.Length > 0 Then
-                    lo.Append(String.Format("Other: {0}", lo_Other.InnerText))
+            If OnlineOther IsNot Nothing Then
+                If OnlineOther.InnerText.Trim.Length > 0 Then
+                    OnlineFeatures.Append(String.Format("Other: {0}", OnlineOther.InnerText))
                 End If
             End If
 
-            uccs.LocalData = ls.ToString.Trim
-            uccs.OnlineData = lo.ToString.Trim
+            uccs.LocalData = LocalFeatures.ToString.Trim
+            uccs.OnlineData = OnlineFeatures.ToString.Trim
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
@@ -1077,38 +1075,38 @@ Class MainWindow
     ''' </summary>
     Private Sub m_Bgw_DoWork(sender As Object, e As DoWorkEventArgs) Handles m_Bgw.DoWork
         Try
-            Dim s As String = CStr(e.Argument)
+            Dim Pid As String = CStr(e.Argument)
             ' Values are sent with literal double quotes around them. The online command differs
             ' only by ol="true". For pid P the local command is ?cmd="xml"&pid="P"&pers="true".
-            Dim LocalCmd As String = String.Format("?cmd=""xml""&pid=""{0}""&pers=""true""", s)
-            Dim OnlineCmd As String = String.Format("?cmd=""xml""&pid=""{0}""&ol=""true""&pers=""true""", s)
+            Dim LocalCmd As String = String.Format("?cmd=""xml""&pid=""{0}""&pers=""true""", Pid)
+            Dim OnlineCmd As String = String.Format("?cmd=""xml""&pid=""{0}""&ol=""true""&pers=""true""", Pid)
 
             'Launch Local query
             m_NotOnline = False
-            Dim L As TCPResult = m_Jolie.GetResult(LocalCmd)
+            Dim LocalResult As TCPResult = m_Jolie.GetResult(LocalCmd)
 
-            If L.HTTPResult = "200" Then
-                Dim LDoc As New XmlDocument
-                LDoc.LoadXml(L.RawData)
-                m_LocalRoot = LDoc.DocumentElement
+            If LocalResult.HTTPResult = "200" Then
+                Dim LocalDoc As New XmlDocument
+                LocalDoc.LoadXml(LocalResult.RawData)
+                m_LocalRoot = LocalDoc.DocumentElement
             Else
-                clsError.ShowError(L.Description)
+                clsError.ShowError(LocalResult.Description)
             End If
 
             'Launch Online query
-            Dim O As TCPResult = m_Jolie.GetResult(OnlineCmd)
-            If O.HTTPResult = "200" Then
-                Dim ODoc As New XmlDocument
-                ODoc.LoadXml(O.RawData)
-                m_OnlineRoot = ODoc.DocumentElement
+            Dim OnlineResult As TCPResult = m_Jolie.GetResult(OnlineCmd)
+            If OnlineResult.HTTPResult = "200" Then
+                Dim OnlineDoc As New XmlDocument
+                OnlineDoc.LoadXml(OnlineResult.RawData)
+                m_OnlineRoot = OnlineDoc.DocumentElement
             Else
                 ' "Profile not found." is the only online failure treated as a normal result. It
                 ' sets m_NotOnline, which makes ShowComparison hide the grid instead of showing an
                 ' error.
-                If O.Description = "Profile not found." Then
+                If OnlineResult.Description = "Profile not found." Then
                     m_NotOnline = True
                 Else
-                    clsError.ShowError(O.Description)
+                    clsError.ShowError(OnlineResult.Description)
                 End If
             End If
         Catch ex As Exception
