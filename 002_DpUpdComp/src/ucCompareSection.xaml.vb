@@ -36,7 +36,6 @@ Public Class ucCompareSection
             Case "Actors"
                 For Each ActorNode As XmlNode In DataNode.ChildNodes
                     Dim NewText As New TextBlock
-                    Dim NodeText As String
 
                     ' Both lists take their width from lstLocal because the two star columns share
                     ' the width equally. ActualWidth is 0 until layout has run. Example: a 400 px
@@ -44,8 +43,7 @@ Public Class ucCompareSection
                     NewText.Width = (lstLocal.ActualWidth * 0.95)
 
                     If ActorNode.Name = "Actor" Then
-                        NodeText = FormatCast(ActorNode, False)
-                        NewText.Text = NodeText
+                        NewText.Text = FormatCast(ActorNode, False)
                         ' Tag holds the lowercased form, so case differences in names alone do not
                         ' count as a change, while the visible text keeps the original case.
                         NewText.Tag = FormatCast(ActorNode, True)
@@ -58,13 +56,11 @@ Public Class ucCompareSection
             Case Else
                 For Each CreditNode As XmlNode In DataNode.ChildNodes
                     Dim NewText As New TextBlock
-                    Dim NodeText As String
 
                     NewText.Width = (lstLocal.ActualWidth * 0.95)
 
                     If CreditNode.Name = "Credit" Then
-                        NodeText = FormatCrew(CreditNode, False)
-                        NewText.Text = NodeText
+                        NewText.Text = FormatCrew(CreditNode, False)
                         NewText.Tag = FormatCrew(CreditNode, True)
                     Else
                         NewText.Text = FormatDivider(CreditNode)
@@ -323,7 +319,7 @@ Public Class ucCompareSection
     ''' Removes every line that is not pink, including yellow moved lines, but keeps episode
     ''' dividers. It walks backward so removals do not shift the unvisited indexes.
     ''' </summary>
-    Private Function RemoveUnchanged(Lb As ListBox)
+    Private Sub RemoveUnchanged(Lb As ListBox)
         Try
             ' Delete unchanged lines, since not needed for confirmations, and can be very long
             For i As Integer = Lb.Items.Count - 1 To 0 Step -1
@@ -340,7 +336,7 @@ Public Class ucCompareSection
         Catch ex As Exception
             clsError.ShowError(ex)
         End Try
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Colors each List1 line green when an equal Tag sits at the same index in List2, yellow when
