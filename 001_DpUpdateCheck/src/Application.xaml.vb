@@ -1,8 +1,4 @@
 ''' <summary>
-''' Interaction logic for Application.xaml
-''' </summary>
-
-''' <summary>
 ''' Code-behind for Application.xaml, which opens MainWindow.xaml at startup.
 ''' </summary>
 Public Class Application
